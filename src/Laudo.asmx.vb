@@ -226,3 +226,25 @@ Public Class LaudoRetorno
     Public erro As String
     Public pdf As Byte()
 End Class
+Public Class CallBackRetorno
+    Public Status As String
+    Public Msg As String
+    Public File As Byte()
+End Class
+Public Class B2bExportacaoRetorno
+    Public Status As String
+    Public Msg As String
+    Public Xml As Byte()
+End Class
+Public Class autorizarImportacaoExameB2bRetorno
+    Public cpf As String
+    Public nome As String
+    Public dtNascimento As DateTime
+    Public retorno As String
+End Class
+Public Class desautorizarImportacaoExameB2bRetorno
+    Public cpf As String
+    Public nome As String
+    Public dtNascimento As DateTime
+    Public retorno As String
+End Class

@@ -1,0 +1,1 @@
+<%@ WebService Language="vb" CodeBehind="Laudo.asmx.vb" Class="WSWeblaudos.Laudo" %>

@@ -1,0 +1,1 @@
+<%@ WebService Language="vb" CodeBehind="Service1.asmx.vb" Class="WSWeblaudos.Service1" %>
