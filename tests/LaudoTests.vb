@@ -3,10 +3,13 @@ Imports Xunit
 Public Class LaudoTests
     Private Const Pasta As String = "\smart\temp\"
 
+    Public Sub New()
+        IO.Directory.CreateDirectory(Pasta)
+    End Sub
+
     ' Writes an answer XML as the lab system does and returns its name.
     Private Shared Function Resposta(ByVal itens As XElement) As String
         Dim nome As String = Guid.NewGuid().ToString("N") & ".xml"
-        IO.Directory.CreateDirectory(Pasta)
         itens.Save(Pasta & nome)
         Return nome
     End Function
@@ -18,7 +21,6 @@ Public Class LaudoTests
 
     <Fact>
     Public Sub CallBackDevolveOArquivoNomeado()
-        IO.Directory.CreateDirectory(Pasta)
         IO.File.WriteAllText(Pasta & "exportacao_teste.xml", "<exportacao/>")
         Dim ret = New Laudo().exportarXmlB2bCallBack(Resposta(<msg><it><id>status</id><tx>0</tx></it><it><id>msg</id><tx>ok</tx></it><it><id>arquivo</id><tx>exportacao_teste.xml</tx></it></msg>))
         Assert.Equal("0", ret.Status)
@@ -28,7 +30,6 @@ Public Class LaudoTests
 
     <Fact>
     Public Sub CallBackDevolveLogErroOuArquivoNaoEncontrado()
-        IO.Directory.CreateDirectory(Pasta)
         IO.File.WriteAllText(Pasta & "log_teste.txt", "falha no servidor")
         Dim comLog = New Laudo().exportarXmlB2bCallBack(Resposta(<msg><it><id>status</id><tx>0</tx></it><it><id>LOG</id><tx>log_teste.txt</tx></it><it><id>arquivo</id><tx>log_teste.txt</tx></it></msg>))
         Assert.Equal("falha no servidor", comLog.Msg)
