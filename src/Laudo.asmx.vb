@@ -13,8 +13,8 @@ Public Class Laudo
     Public Function callBack(ByVal sXmlRet As String) As CallBackRetorno
         'Funcao genérica para o retorno de qualquer chamada
         Dim ret As New CallBackRetorno()
-        Dim nomeArquivoXml As String = "\smart\temp\" + sXmlRet
-        If IO.File.Exists(nomeArquivoXml) = False Then
+        Dim nomeArquivoXml As String = IO.Path.GetFullPath("\smart\temp\" + sXmlRet)
+        If IO.File.Exists(nomeArquivoXml) = False Or nomeArquivoXml.StartsWith(IO.Path.GetFullPath("\smart\temp\")) = False Then
             ret.Msg = "Arquivo não encontrado"
             Return ret
         End If

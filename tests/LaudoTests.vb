@@ -40,6 +40,8 @@ Public Class LaudoTests
         Assert.Equal("OS inexistente", comErro.Msg)
 
         Assert.Equal("Arquivo não encontrado", New Laudo().exportarXmlB2bCallBack("nao_existe.xml").Msg)
+        IO.File.WriteAllText("\smart\fora_da_pasta.xml", "<msg><it><id>status</id><tx>1</tx></it></msg>")
+        Assert.Equal("Arquivo não encontrado", New Laudo().exportarXmlB2bCallBack("..\fora_da_pasta.xml").Msg)
     End Sub
 
     <Fact>
