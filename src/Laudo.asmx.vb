@@ -35,10 +35,10 @@ Public Class Laudo
         End If
 
         If status = "0" Then
-            Dim nodoAux, nodoAux2 As XmlNode
+            Dim nodoPdf, nodoArquivo As XmlNode
             Dim LOG = doc.SelectSingleNode("msg/it[id='LOG']/tx")
-            nodoAux2 = doc.SelectSingleNode("msg/it[id='arquivo']/tx")
-            nodoAux = doc.SelectSingleNode("msg/it[id='pdf']/tx")
+            nodoArquivo = doc.SelectSingleNode("msg/it[id='arquivo']/tx")
+            nodoPdf = doc.SelectSingleNode("msg/it[id='pdf']/tx")
             If IsNothing(LOG) = False Then
                 'Se tiver log, é um erro não tratado
                 Dim sr As System.IO.StreamReader
@@ -50,12 +50,12 @@ Public Class Laudo
                 sr.Close()
             Else
 
-                If (IsNothing(nodoAux2) = False) Or (IsNothing(nodoAux) = False) Then
+                If (IsNothing(nodoArquivo) = False) Or (IsNothing(nodoPdf) = False) Then
                     Dim bin() As Byte
-                    If IsNothing(nodoAux2) = False Then
-                        bin = IO.File.ReadAllBytes("\smart\temp\" + nodoAux2.InnerXml)
+                    If IsNothing(nodoArquivo) = False Then
+                        bin = IO.File.ReadAllBytes("\smart\temp\" + nodoArquivo.InnerXml)
                     Else
-                        bin = IO.File.ReadAllBytes("\smart\temp\" + nodoAux.InnerXml)
+                        bin = IO.File.ReadAllBytes("\smart\temp\" + nodoPdf.InnerXml)
                     End If
                     ret.File = bin
                     'Coloca o binário do PDF no item laudo
