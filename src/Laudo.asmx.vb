@@ -42,10 +42,8 @@ Public Class Laudo
             If IsNothing(LOG) = False Then
                 'Se tiver log, é um erro não tratado
                 Dim sr As System.IO.StreamReader
-                Dim LOG_IN_STR As String
                 sr = IO.File.OpenText("\smart\temp\" + LOG.InnerXml)
-                LOG_IN_STR = sr.ReadToEnd()
-                ret.Msg = LOG_IN_STR
+                ret.Msg = sr.ReadToEnd()
                 'Retorna a mensagem de erro
                 sr.Close()
             Else
